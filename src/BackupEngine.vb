@@ -86,7 +86,7 @@ Public Class BackupEngine
     ''' </summary>
     Public Function GetDatabaseConnection() As SQLiteConnection
         Try
-            Dim conn As New SQLiteConnection("Data Source=" & _DatabaseFile)
+            Dim conn As New SQLiteConnection("Data Source=" & _DatabaseFile & ";DateTimeFormat=CurrentCulture")
             Return conn
         Catch ex As Exception
             Throw ex

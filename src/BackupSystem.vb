@@ -285,6 +285,7 @@ Public Class BackupSystem
             'RolledBack Version
             dbtrans.Rollback()
             dbconn.Close()
+            _cb_running = False
             Exit Sub
         End If
 
@@ -352,7 +353,7 @@ Public Class BackupSystem
             ' further down.
             If File.Exists(rFile.fileNamePath) Then
                 'Zu kopierende Datei ermitteln
-                Dim zFile As New FileTableRow("", "", rFile.fileName, Replace(rFile.filePath, rFile.rootPath, "", 1, -1, CompareMethod.Text), FileLen(rFile.fileNamePath), File.GetCreationTime(rFile.fileNamePath), File.GetLastWriteTime(rFile.fileNamePath), "", "", "", "", BackupHelpClass.getRealDirectoryName(rFile.rootPath))
+                Dim zFile As New FileTableRow("", "", rFile.fileName, Replace(rFile.filePath, rFile.rootPath, "", 1, -1, CompareMethod.Text).Replace(Path.DirectorySeparatorChar, "\"), FileLen(rFile.fileNamePath), File.GetCreationTime(rFile.fileNamePath), File.GetLastWriteTime(rFile.fileNamePath), "", "", "", "", BackupHelpClass.getRealDirectoryName(rFile.rootPath))
 
                 'Exkludierte Folder 
                 If Not Super.DatabaseConfiguration.ExcludeFolder = "" Then
@@ -1722,7 +1723,7 @@ CommitEdit:
             _agfl_sPath = sPath
             _agfl_sVersion = sVersion
             thrGetFileList.Start()
-            While thrGetFileList.ThreadState = System.Threading.ThreadState.Running
+            While thrGetFileList.IsAlive
                 Application.DoEvents()
             End While
             'Give back return list

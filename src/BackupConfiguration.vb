@@ -15,21 +15,23 @@ Public Class BackupConfiguration
     Private Function GetValue(ByVal sProperty As String) As String
         Using sqlConnection As SQLiteConnection = Super.GetDatabaseConnection()
             sqlConnection.Open()
-            Dim sqlCommand As New SQLiteCommand("SELECT confValue FROM configuration WHERE confProperty = @confProperty", sqlConnection)
-            sqlCommand.Parameters.AddWithValue("@confProperty", sProperty)
-            Dim result As Object = sqlCommand.ExecuteScalar()
-            If result Is Nothing OrElse IsDBNull(result) Then Return ""
-            Return result.ToString()
+            Using sqlCommand As New SQLiteCommand("SELECT confValue FROM configuration WHERE confProperty = @confProperty", sqlConnection)
+                sqlCommand.Parameters.AddWithValue("@confProperty", sProperty)
+                Dim result As Object = sqlCommand.ExecuteScalar()
+                If result Is Nothing OrElse IsDBNull(result) Then Return ""
+                Return result.ToString()
+            End Using
         End Using
     End Function
 
     Private Sub SetValue(ByVal sProperty As String, ByVal sValue As String)
         Using sqlConnection As SQLiteConnection = Super.GetDatabaseConnection()
             sqlConnection.Open()
-            Dim sqlCommand As New SQLiteCommand("INSERT OR REPLACE INTO configuration (confProperty, confValue) VALUES (@confProperty, @confValue)", sqlConnection)
-            sqlCommand.Parameters.AddWithValue("@confProperty", sProperty)
-            sqlCommand.Parameters.AddWithValue("@confValue", If(sValue, ""))
-            sqlCommand.ExecuteNonQuery()
+            Using sqlCommand As New SQLiteCommand("INSERT OR REPLACE INTO configuration (confProperty, confValue) VALUES (@confProperty, @confValue)", sqlConnection)
+                sqlCommand.Parameters.AddWithValue("@confProperty", sProperty)
+                sqlCommand.Parameters.AddWithValue("@confValue", If(sValue, ""))
+                sqlCommand.ExecuteNonQuery()
+            End Using
         End Using
     End Sub
 

@@ -1495,6 +1495,7 @@ CommitEdit:
             vd.vDescription = sdr.sqlDataReader.Item("versionDescription")
             vd.vStable = sdr.sqlDataReader.Item("versionStable")
         End If
+        sdr.sqlDataReader.Close()
         sdr.sqlConnection.Close()
         Return vd
     End Function
@@ -1529,6 +1530,7 @@ CommitEdit:
             vd.vDescription = sdr.sqlDataReader.Item("versionDescription")
             vd.vStable = sdr.sqlDataReader.Item("versionStable")
         End If
+        sdr.sqlDataReader.Close()
         sdr.sqlConnection.Close()
         Return vd
 
@@ -1803,6 +1805,7 @@ CommitEdit:
                 returning = Path.Combine(returning, width.sqlDataReader.Item("versionDate").ToString())
                 returning = Path.Combine(returning, sFilePath)
                 returning = Path.Combine(returning, sFileName)
+                width.sqlDataReader.Close()
                 width.sqlConnection.Close()
                 Return returning
 
@@ -1811,11 +1814,13 @@ CommitEdit:
                 returning = Path.GetTempPath()
                 CopyFileFromDevice(width, Path.GetTempPath)
                 returning = Path.Combine(returning, sFileName)
+                width.sqlDataReader.Close()
                 width.sqlConnection.Close()
                 Return returning
             End If
 
         Else
+            width.sqlDataReader.Close()
             width.sqlConnection.Close()
             Return ""
         End If
@@ -1840,9 +1845,11 @@ CommitEdit:
             If width.sqlDataReader.Read() Then
                 CopyFileFromDevice(width, tmp)
                 tmp = Path.Combine(tmp, width.sqlDataReader.Item("fileName").ToString())
+                width.sqlDataReader.Close()
                 width.sqlConnection.Close()
                 Return tmp
             Else
+                width.sqlDataReader.Close()
                 width.sqlConnection.Close()
                 Return ""
             End If

@@ -101,4 +101,47 @@ Public Class BackupTests
         Assert.Equal("Passwort für Verschlüsselung muss angegeben werden.", ex.Message)
     End Sub
 
+    ''' <summary>
+    ''' A Unix socket is listed and exists, but can't be copied.
+    ''' </summary>
+    Private Sub MakeSocket(ByVal fileName As String)
+        Process.Start("python3", "-c ""import socket, sys; socket.socket(socket.AF_UNIX).bind(sys.argv[1])"" """ & fileName & """").WaitForExit()
+    End Sub
+
+    <Fact>
+    Public Sub CopiesThatFailTwiceAreOfferedForRetry()
+        Dim source As String = NewSource()
+        Dim fixedLater As String = Path.Combine(source, "x.sock")
+        Dim failing As String = Path.Combine(source, "y.sock")
+        MakeSocket(fixedLater)
+        MakeSocket(failing)
+        Dim engine As BackupEngine = NewEngine(source)
+        Dim result As New BackupSystem.ResultClass
+        engine.DatabaseSystem.StartBackup("Titel", "", result)
+        Dim seen As New List(Of String)
+        OnDialog(Sub(dialog)
+                     Dim files As ListView = Find(Of ListView)(dialog, "lvFiles")
+                     Dim item As ListViewItem = files.Items.Cast(Of ListViewItem)().First(Function(i) i.Text.EndsWith("y.sock"))
+                     seen.Add(files.Items.Count & " " & item.Group.Name)
+                     item.Selected = True
+                     Find(Of Button)(dialog, "cmdIgnore").PerformClick()
+                     seen.Add(item.Group.Name)
+                     Find(Of Button)(dialog, "cmdRetry").PerformClick()
+                     seen.Add(item.Group.Name)
+                     File.Delete(fixedLater)
+                     File.WriteAllText(fixedLater, "jetzt da")
+                     Find(Of Button)(dialog, "cmdCancel").PerformClick()
+                 End Sub)
+        OnDialog(Sub(dialog)
+                     Dim files As ListView = Find(Of ListView)(dialog, "lvFiles")
+                     seen.Add(files.Items.Count & " " & Path.GetFileName(files.Items(0).Text))
+                     Find(Of Button)(dialog, "cmdOK").PerformClick()
+                 End Sub)
+        Assert.Equal(BackupSystem.ResultClass.Status.stopped, WaitFor(result)._status)
+        Assert.Equal({"2 Retry", "Ignore", "Retry", "1 y.sock"}, seen.ToArray())
+        Dim folder As String = VersionFolder(engine, Latest(engine))
+        Assert.Equal("jetzt da", File.ReadAllText(Path.Combine(folder, "R", "x.sock")))
+        Assert.False(File.Exists(Path.Combine(folder, "R", "y.sock")))
+    End Sub
+
 End Class

@@ -101,10 +101,23 @@ Namespace Utilities.FTP
             End Try
         End Function
 
+        ''' <summary>
+        ''' The size is counted from the download: Mono's FtpWebRequest asks SIZE in ASCII mode, which
+        ''' servers may refuse.
+        ''' </summary>
         Public Function GetFileSize(ByVal Filename As String) As Long
-            Using response As WebResponse = GetResponse(_CurrentDirectory & Filename, WebRequestMethods.Ftp.GetFileSize)
-                Return response.ContentLength
+            Dim size As Long = 0
+            Dim buffer(8191) As Byte
+            Using response As WebResponse = GetResponse(_CurrentDirectory & Filename, WebRequestMethods.Ftp.DownloadFile)
+                Using source As Stream = response.GetResponseStream()
+                    Dim count As Integer = source.Read(buffer, 0, buffer.Length)
+                    While count > 0
+                        size += count
+                        count = source.Read(buffer, 0, buffer.Length)
+                    End While
+                End Using
             End Using
+            Return size
         End Function
 
         ''' <summary>

@@ -62,8 +62,12 @@ Module Helpers
         Return engine.DatabaseSystem.GetLatestBackup().vId
     End Function
 
+    Public Function VersionDate(ByVal engine As BackupEngine, ByVal version As String) As String
+        Return engine.ExecuteScalar("SELECT versionDate FROM versiontable WHERE versionID = " & version).ToString()
+    End Function
+
     Public Function VersionFolder(ByVal engine As BackupEngine, ByVal version As String) As String
-        Return Path.Combine(engine.DatabaseConfiguration.BackupFolder, engine.ExecuteScalar("SELECT versionDate FROM versiontable WHERE versionID = " & version).ToString())
+        Return Path.Combine(engine.DatabaseConfiguration.BackupFolder, VersionDate(engine, version))
     End Function
 
     Public Function FileTypes(ByVal engine As BackupEngine) As String

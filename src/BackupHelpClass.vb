@@ -10,6 +10,7 @@ Public Module BackupHelpClass
     ''' C:\Data\Photos\ gives Photos, and C:\ gives C:.
     ''' </summary>
     Public Function getRealDirectoryName(ByVal FileName As String) As String
+        ' The system's own separator counts as a backslash, so /data/Photos gives Photos too.
         FileName = FileName.Replace(Path.DirectorySeparatorChar, "\")
         If FileName.EndsWith("\") Then
             FileName = Mid(FileName, 1, Len(FileName) - 1)

@@ -1820,7 +1820,6 @@ CommitEdit:
             End If
 
         Else
-            width.sqlDataReader.Close()
             width.sqlConnection.Close()
             Return ""
         End If
@@ -1849,7 +1848,6 @@ CommitEdit:
                 width.sqlConnection.Close()
                 Return tmp
             Else
-                width.sqlDataReader.Close()
                 width.sqlConnection.Close()
                 Return ""
             End If

@@ -3,7 +3,8 @@ Imports System.Security.Cryptography
 
 ''' <summary>
 ''' Encrypts and decrypts whole files. The key is made from the password with a random salt; salt
-''' and IV stand in front of the encrypted data, so Decode needs only the same password.
+''' and IV stand in front of the encrypted data, so Decode needs only the same password. Like a
+''' copy, each result keeps the last-write time of its source, which the backup's hash is made of.
 ''' </summary>
 Public Class clsCryptography
 
@@ -41,6 +42,7 @@ Public Class clsCryptography
                 End Using
             End Using
         End Using
+        File.SetLastWriteTime(TargetFile, File.GetLastWriteTime(SourceFile))
     End Sub
 
     ''' <summary>
@@ -62,6 +64,7 @@ Public Class clsCryptography
                 End Using
             End Using
         End Using
+        File.SetLastWriteTime(TargetFile, File.GetLastWriteTime(SourceFile))
     End Sub
 
     Private Function CreateAlgorithm(ByVal Password As String, ByVal Salt As Byte()) As SymmetricAlgorithm

@@ -1316,7 +1316,7 @@ NextFile:
 
         'Check MediumPath
         If Not CheckMedium(Super.DatabaseConfiguration.BackupFolder) Then
-            _eb_result._status = BackupSystem.ResultClass.Status.running
+            _eb_result._status = BackupSystem.ResultClass.Status.failed
             Exit Sub
         End If
 
@@ -1886,7 +1886,7 @@ CommitEdit:
 
             'Check MediumPath
             If Not CheckMedium(Super.DatabaseConfiguration.BackupFolder) Then
-                _chb_result._status = BackupSystem.ResultClass.Status.running
+                _chb_result._status = BackupSystem.ResultClass.Status.failed
                 Exit Sub
             End If
 

@@ -51,4 +51,17 @@ Public Class MaintenanceTests
         Assert.Equal({prefix & "a.txt|1", prefix & "Docs\c.txt|2"}, faults)
     End Sub
 
+    <Fact>
+    Public Sub CheckAndEditFailWhenTheMediumIsGone()
+        Dim engine As BackupEngine = NewEngine()
+        Backup(engine)
+        Directory.Delete(engine.DatabaseConfiguration.BackupFolder, True)
+        Dim result As New BackupSystem.ResultClass
+        engine.DatabaseSystem.StartCheck(New List(Of String), result)
+        Assert.Equal(BackupSystem.ResultClass.Status.failed, WaitFor(result)._status)
+        result = New BackupSystem.ResultClass
+        engine.DatabaseSystem.StartEdit(result)
+        Assert.Equal(BackupSystem.ResultClass.Status.failed, WaitFor(result)._status)
+    End Sub
+
 End Class

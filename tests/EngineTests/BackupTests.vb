@@ -6,9 +6,7 @@ Public Class BackupTests
         Dim result As BackupSystem.ResultClass = Backup(engine)
         Assert.Equal(BackupSystem.ResultClass.Status.stopped, result._status)
         Assert.Equal(0, result._error)
-        Dim folder As String = VersionFolder(engine, Latest(engine))
-        Assert.Equal("eins", File.ReadAllText(Path.Combine(folder, "R", "a.txt")))
-        Assert.Equal("drei", File.ReadAllText(Path.Combine(folder, "R", "Docs", "c.txt")))
+        AssertSourceTree(Path.Combine(VersionFolder(engine, Latest(engine)), "R"))
         Assert.Equal("1,1,1", FileTypes(engine))
         Assert.True(File.Exists(Path.Combine(engine.DatabaseConfiguration.BackupFolder, "backup.bshdb")))
         Assert.True(CLng(engine.DatabaseConfiguration.FreeSpace) > 0)
@@ -46,8 +44,7 @@ Public Class BackupTests
         Assert.True(File.Exists(Path.Combine(VersionFolder(engine, Latest(engine)), "R", "Docs", "c.txt.zip")))
         Dim target As String = NewFolder()
         Assert.Equal(BackupSystem.ResultClass.Status.stopped, Restore(engine, Latest(engine), "\R\", target)._status)
-        Assert.Equal("eins", File.ReadAllText(Path.Combine(target, "a.txt")))
-        Assert.Equal("drei", File.ReadAllText(Path.Combine(target, "Docs", "c.txt")))
+        AssertSourceTree(target)
     End Sub
 
     <Fact>

@@ -17,8 +17,7 @@ Public Class EncryptionTests
         Assert.DoesNotContain("eins", Text.Encoding.UTF8.GetString(stored))
         Dim target As String = NewFolder()
         Restore(engine, Latest(engine), "\R\", target)
-        Assert.Equal("eins", File.ReadAllText(Path.Combine(target, "a.txt")))
-        Assert.Equal("drei", File.ReadAllText(Path.Combine(target, "Docs", "c.txt")))
+        AssertSourceTree(target)
 
         engine.DatabaseSystem.SetPassword("Falsch")
         Dim wrong As String = NewFolder()
@@ -50,7 +49,7 @@ Public Class EncryptionTests
         engine.DatabaseSystem.SetPassword("")
         Dim target As String = NewFolder()
         Restore(engine, Latest(engine), "\R\", target)
-        Assert.Equal("drei", File.ReadAllText(Path.Combine(target, "Docs", "c.txt")))
+        AssertSourceTree(target)
     End Sub
 
 End Class

@@ -93,8 +93,7 @@ Public Class FtpTests
         Assert.Equal("0", engine.DatabaseConfiguration.FreeSpace)
         Dim target As String = NewFolder()
         Assert.Equal(BackupSystem.ResultClass.Status.stopped, Restore(engine, "1", "\R\", target)._status)
-        Assert.Equal("eins", File.ReadAllText(Path.Combine(target, "a.txt")))
-        Assert.Equal("drei", File.ReadAllText(Path.Combine(target, "Docs", "c.txt")))
+        AssertSourceTree(target)
     End Sub
 
     Private Function Check(ByVal engine As BackupEngine) As String()

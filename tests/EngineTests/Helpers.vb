@@ -24,6 +24,15 @@ Module Helpers
         Return root
     End Function
 
+    ''' <summary>
+    ''' The tree of NewSource, with its content, stands in the folder.
+    ''' </summary>
+    Public Sub AssertSourceTree(ByVal folder As String)
+        Assert.Equal("eins", File.ReadAllText(Path.Combine(folder, "a.txt")))
+        Assert.Equal("zwei", File.ReadAllText(Path.Combine(folder, "b.txt")))
+        Assert.Equal("drei", File.ReadAllText(Path.Combine(folder, "Docs", "c.txt")))
+    End Sub
+
     Public Function NewEngine(Optional ByVal source As String = Nothing) As BackupEngine
         Dim engine As New BackupEngine(Path.Combine(NewFolder(), "catalogue.db"), True)
         engine.DatabaseConfiguration.SourceFolder = If(source, NewSource())

@@ -10,9 +10,7 @@ Public Class RestoreTests
         Assert.Equal("drei", File.ReadAllText(Path.Combine(one, "Docs", "c.txt")))
         Dim all As String = NewFolder()
         Restore(engine, Latest(engine), "\R\", all)
-        Assert.Equal("eins", File.ReadAllText(Path.Combine(all, "a.txt")))
-        Assert.Equal("zwei", File.ReadAllText(Path.Combine(all, "b.txt")))
-        Assert.Equal("drei", File.ReadAllText(Path.Combine(all, "Docs", "c.txt")))
+        AssertSourceTree(all)
     End Sub
 
     <Fact>
@@ -25,8 +23,7 @@ Public Class RestoreTests
         Directory.Delete(first, True)
         Directory.Delete(second, True)
         Restore(engine, Latest(engine), "\", "")
-        Assert.Equal("eins", File.ReadAllText(Path.Combine(first, "a.txt")))
-        Assert.Equal("drei", File.ReadAllText(Path.Combine(first, "Docs", "c.txt")))
+        AssertSourceTree(first)
         Assert.Equal("zweite Wurzel", File.ReadAllText(Path.Combine(second, "Sub", "s.txt")))
     End Sub
 

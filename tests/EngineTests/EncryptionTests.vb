@@ -41,11 +41,7 @@ Public Class EncryptionTests
         Dim folder As String = VersionFolder(engine, Latest(engine))
         Assert.Equal("eins", File.ReadAllText(Path.Combine(folder, "R", "a.txt")))
         Assert.False(File.Exists(Path.Combine(folder, "R", "a.txt.enc")))
-        Dim faults As New List(Of String)
-        result = New BackupSystem.ResultClass
-        engine.DatabaseSystem.StartCheck(faults, result)
-        WaitFor(result)
-        Assert.Empty(faults)
+        Assert.Empty(Check(engine))
         engine.DatabaseSystem.SetPassword("")
         Dim target As String = NewFolder()
         Restore(engine, Latest(engine), "\R\", target)

@@ -96,12 +96,11 @@ Public Class FtpTests
         AssertSourceTree(target)
     End Sub
 
-    Private Function Check(ByVal engine As BackupEngine) As String()
-        Dim faults As New List(Of String)
-        Dim result As New BackupSystem.ResultClass
-        engine.DatabaseSystem.StartCheck(faults, result)
-        WaitFor(result)
-        Return faults.Distinct().OrderBy(Function(f) f).ToArray()
+    ''' <summary>
+    ''' Check lists a copy once for each version that links it.
+    ''' </summary>
+    Private Function CheckOnce(ByVal engine As BackupEngine) As String()
+        Return Check(engine).Distinct().OrderBy(Function(f) f).ToArray()
     End Function
 
     <Fact>
@@ -121,9 +120,9 @@ Public Class FtpTests
 
         Dim medium As String = engine.DatabaseConfiguration.BackupFolder & "\"
         Dim notCheckable() As String = {medium & VersionDate(engine, "2") & "\R\b.txt|3", medium & VersionDate(engine, "3") & "\R\Docs\c.txt|3"}
-        Assert.Equal(notCheckable, Check(engine))
+        Assert.Equal(notCheckable, CheckOnce(engine))
         File.WriteAllText(_server.OnServer(engine, "1", "a.txt"), "ein")
-        Assert.Equal(notCheckable.Concat({"\" & VersionDate(engine, "1") & "\R\a.txt|2"}).ToArray(), Check(engine))
+        Assert.Equal(notCheckable.Concat({"\" & VersionDate(engine, "1") & "\R\a.txt|2"}).ToArray(), CheckOnce(engine))
 
         Dim result As New BackupSystem.ResultClass
         engine.DatabaseSystem.StartEdit(result)

@@ -67,6 +67,17 @@ Module Helpers
         Return WaitFor(result)
     End Function
 
+    ''' <summary>
+    ''' Runs StartCheck to its end and gives its fault list.
+    ''' </summary>
+    Public Function Check(ByVal engine As BackupEngine) As List(Of String)
+        Dim faults As New List(Of String)
+        Dim result As New BackupSystem.ResultClass
+        engine.DatabaseSystem.StartCheck(faults, result)
+        Assert.Equal(BackupSystem.ResultClass.Status.stopped, WaitFor(result)._status)
+        Return faults
+    End Function
+
     Public Function Latest(ByVal engine As BackupEngine) As String
         Return engine.DatabaseSystem.GetLatestBackup().vId
     End Function

@@ -30,14 +30,6 @@ Public Class MaintenanceTests
         Next
     End Sub
 
-    Private Function Check(ByVal engine As BackupEngine) As List(Of String)
-        Dim faults As New List(Of String)
-        Dim result As New BackupSystem.ResultClass
-        engine.DatabaseSystem.StartCheck(faults, result)
-        Assert.Equal(BackupSystem.ResultClass.Status.stopped, WaitFor(result)._status)
-        Return faults
-    End Function
-
     <Fact>
     Public Sub CheckFindsMissingAndChangedCopies()
         Dim engine As BackupEngine = NewEngine()

@@ -891,7 +891,7 @@ NextFile:
 
         'Count and get Files
         Dim filedestination As String
-        While dr.sqlDataReader.Read()
+        While dr.sqlDataReader.Read() And Not _rb_abort
             _rb_result._pbTotal += 1
             _rb_result._SourceFile = dr.sqlDataReader("fileName").ToString()
             filedestination = dr.sqlDataReader("filePath").ToString()

@@ -51,4 +51,20 @@ Public Class RestoreTests
         Assert.Equal("False", listed(1))
     End Sub
 
+    <Fact>
+    Public Sub AnAbortedRestoreStopsBeforeItsLastFile()
+        Dim source As String = Path.Combine(NewFolder(), "R")
+        For i As Integer = 1 To 300
+            WriteFile(Path.Combine(source, i & ".txt"), i.ToString())
+        Next
+        Dim engine As BackupEngine = NewEngine(source)
+        Backup(engine)
+        Dim target As String = NewFolder()
+        Dim result As New BackupSystem.ResultClass
+        engine.DatabaseSystem.StartRestore(Latest(engine), "\R\", target, result)
+        engine.DatabaseSystem.AbortRestoreBackup()
+        Assert.Equal(BackupSystem.ResultClass.Status.stopped, WaitFor(result)._status)
+        Assert.InRange(Directory.GetFiles(target).Length, 0, 299)
+    End Sub
+
 End Class

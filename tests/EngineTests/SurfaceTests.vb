@@ -44,11 +44,11 @@ Public Class SurfaceTests
         Dim log As String = Path.Combine(NewFolder(), "net.log")
         Environment.SetEnvironmentVariable("NET_LOG", log)
         Dim password As New Security.SecureString
-        For Each character As Char In "Ge heim"
+        For Each character As Char In "Ge ""heim\"
             password.AppendChar(character)
         Next
         Network.EnsureCredentials("X:\Sicherung", "benutzer", password)
-        Assert.Equal({"use", "X:\Sicherung", "/user:benutzer", "Ge heim"}, File.ReadAllLines(log))
+        Assert.Equal({"use", "X:\Sicherung", "/user:benutzer", "Ge ""heim\"}, File.ReadAllLines(log))
     End Sub
 
     <Fact>

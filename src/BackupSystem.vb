@@ -1338,6 +1338,7 @@ NextFile:
 
         'Get FileVersionIDList of Package to change
         Dim liste As New List(Of String)
+        Dim failed As Boolean = False
         While dt.Read()
             Dim Repfile As String = (Super.DatabaseConfiguration.BackupFolder & "\" & dt.Item("versionDate").ToString() & dt.Item("filePath").ToString())
 
@@ -1349,20 +1350,23 @@ NextFile:
 
             _eb_result._SourceFile = Repfile
 
-            EditFileFromDevice(Repfile, dt, dbconn, dbtrans)
+            If Not EditFileFromDevice(Repfile, dt, dbconn, dbtrans) Then failed = True
             liste.Add(dt.Item("fileversionid").ToString())
         End While
 
 CommitEdit:
-        ' The fileType changes are committed first. Then Encrypt and its password hash are
-        ' cleared, so later backups take the zip or plain branch of CopyFileToDevice.
+        ' The fileType changes are committed first. Then, unless a copy stayed encrypted, Encrypt
+        ' and its password hash are cleared, so later backups take the zip or plain branch of
+        ' CopyFileToDevice.
         dbtrans.Commit()
         dbconn.Close()
 
 
         'Get all Files end edit them
-        Super.DatabaseConfiguration.Encrypt = ""
-        Super.DatabaseConfiguration.EncryptPassMD5 = ""
+        If Not failed Then
+            Super.DatabaseConfiguration.Encrypt = ""
+            Super.DatabaseConfiguration.EncryptPassMD5 = ""
+        End If
 
         'Check Databasefile
         'Copy Database File
@@ -1380,13 +1384,14 @@ CommitEdit:
         End Try
 
 
-        _eb_result._status = BackupSystem.ResultClass.Status.stopped
+        _eb_result._status = If(failed, BackupSystem.ResultClass.Status.failed, BackupSystem.ResultClass.Status.stopped)
     End Sub
 
     ''' <summary>
-    ''' Each branch must leave fileType matching what now lies on the medium. Errors are swallowed.
+    ''' Each branch must leave fileType matching what now lies on the medium. An error leaves the
+    ''' copy and its row as they were and returns False.
     ''' </summary>
-    Private Sub EditFileFromDevice(ByVal BackupFileName As String, ByVal DatabaseEntry As SQLiteDataReader, ByVal dbconn As SQLiteConnection, ByVal dbtrans As SQLiteTransaction)
+    Private Function EditFileFromDevice(ByVal BackupFileName As String, ByVal DatabaseEntry As SQLiteDataReader, ByVal dbconn As SQLiteConnection, ByVal dbtrans As SQLiteTransaction) As Boolean
         Try
             If DatabaseEntry.Item("fileType").ToString() = "1" Then
                 'Single Files - Copy File
@@ -1407,10 +1412,10 @@ CommitEdit:
                 newDir = newDir.Replace("//", "/")
                 ftpcli.CurrentDirectory = newDir
 
-                'first Download - Decrypt - delete temp1 - delete enc - upload temp2
+                'first Download - Decrypt - delete temp1 - upload temp2 - delete enc
                 Dim EncryptedFile As String = Path.GetTempPath & "\" & DatabaseEntry.Item("fileName").ToString() & ".enc"
                 ' The file is decrypted in the temp folder under its original name, then uploaded
-                ' in place of the .enc file.
+                ' in place of the .enc file, which is deleted only once the upload went through.
                 ftpcli.Download(DatabaseEntry.Item("fileName").ToString() & ".enc", EncryptedFile, True)
 
                 'Decryption
@@ -1421,8 +1426,8 @@ CommitEdit:
 
                 File.Delete(EncryptedFile)
 
-                ftpcli.FtpDelete(DatabaseEntry.Item("fileName").ToString() & ".enc")
                 ftpcli.Upload(Path.GetTempPath & "\" & DatabaseEntry.Item("fileName").ToString(), "")
+                ftpcli.FtpDelete(DatabaseEntry.Item("fileName").ToString() & ".enc")
                 File.Delete(Path.GetTempPath & "\" & DatabaseEntry.Item("fileName").ToString())
 
                 Dim SQliteUpdateFileversion As SQLiteCommand
@@ -1444,11 +1449,11 @@ CommitEdit:
                 SQliteUpdateFileversion = New SQLiteCommand("UPDATE fileversiontable SET fileType = 1 WHERE fileversionid = " & DatabaseEntry.Item("fileversionid").ToString(), dbconn, dbtrans)
                 SQliteUpdateFileversion.ExecuteNonQuery()
             End If
-
+            Return True
         Catch ex As Exception
-
+            Return False
         End Try
-    End Sub
+    End Function
 
 #End Region
 

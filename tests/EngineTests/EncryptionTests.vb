@@ -46,6 +46,15 @@ Public Class EncryptionTests
         Dim target As String = NewFolder()
         Restore(engine, Latest(engine), "\R\", target)
         AssertSourceTree(target)
+
+        ' With the wrong password the copies stay encrypted, and so do the settings.
+        engine = EncryptedBackup()
+        engine.DatabaseSystem.SetPassword("Falsch")
+        result = New BackupSystem.ResultClass
+        engine.DatabaseSystem.StartEdit(result)
+        Assert.Equal(BackupSystem.ResultClass.Status.failed, WaitFor(result)._status)
+        Assert.Equal("1", engine.DatabaseConfiguration.Encrypt)
+        Assert.Equal(getMd5Hash("Geheim"), engine.DatabaseConfiguration.EncryptPassMD5)
     End Sub
 
 End Class

@@ -124,9 +124,19 @@ Public Class FtpTests
         File.WriteAllText(_server.OnServer(engine, "1", "a.txt"), "ein")
         Assert.Equal(notCheckable.Concat({"\" & VersionDate(engine, "1") & "\R\a.txt|2"}).ToArray(), CheckOnce(engine))
 
+        ' A folder in the way makes the upload of the plain copy fail: the encrypted one stays.
+        Dim inTheWay As String = _server.OnServer(engine, "3", Path.Combine("Docs", "c.txt"))
+        Directory.CreateDirectory(inTheWay)
         Dim result As New BackupSystem.ResultClass
         engine.DatabaseSystem.StartEdit(result)
-        WaitFor(result)
+        Assert.Equal(BackupSystem.ResultClass.Status.failed, WaitFor(result)._status)
+        Assert.Equal("3,3,3,4,5", FileTypes(engine))
+        Assert.True(File.Exists(inTheWay & ".enc"))
+        Directory.Delete(inTheWay)
+
+        result = New BackupSystem.ResultClass
+        engine.DatabaseSystem.StartEdit(result)
+        Assert.Equal(BackupSystem.ResultClass.Status.stopped, WaitFor(result)._status)
         Assert.Equal("3,3,3,4,3", FileTypes(engine))
         Assert.Equal("drei neu", File.ReadAllText(_server.OnServer(engine, "3", Path.Combine("Docs", "c.txt"))))
         Assert.False(File.Exists(_server.OnServer(engine, "3", Path.Combine("Docs", "c.txt.enc"))))

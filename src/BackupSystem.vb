@@ -980,18 +980,17 @@ NextFile:
                 'Simply Copy and Extract ZipToDestination
                 Dim zipDateiName As ZipFile = Zip.ZipFile.Read((Super.DatabaseConfiguration.BackupFolder & "\" & File.sqlDataReader("versionDate").ToString() & File.sqlDataReader("filePath").ToString() & File.sqlDataReader("fileName").ToString & ".zip"))
                 Try
-                    ' CreateNew fails when the target already exists. This inner catch swallows
-                    ' that, so the existing file is kept and the row is not reported.
+                    ' CreateNew fails when the target already exists. The existing file is then
+                    ' kept and the row is reported, as for type 4.
                     Dim stream As New FileStream(Destination & File.sqlDataReader("fileName").ToString(), FileMode.CreateNew, FileAccess.Write)
                     ' Each archive holds the single file added at backup time, so entry 0 is that
                     ' file.
                     zipDateiName.Item(0).Extract(stream)
                     stream.Flush()
                     stream.Close()
-                Catch ex As Exception
-
+                Finally
+                    zipDateiName.Dispose()
                 End Try
-                zipDateiName.Dispose()
             ElseIf File.sqlDataReader("fileType").ToString() = "3" Then
                 'Moderner FTP Mode - Normale Kopie
                 Dim ftpcli As Utilities.FTP.FTPclient = New Utilities.FTP.FTPclient(Super.DatabaseConfiguration.ftpHost & ":" & Super.DatabaseConfiguration.ftpPort, Super.DatabaseConfiguration.ftpUser, Super.DatabaseConfiguration.ftpPass, False)
@@ -1024,17 +1023,22 @@ NextFile:
                 'Simply Copy and Extract ZipToDestination
                 Dim zipDateiName As ZipFile = Zip.ZipFile.Read(zipfilename)
                 Dim stream As FileStream
-                ' Unlike type 2, an existing target here makes the whole row fail and be reported.
-                stream = New FileStream(Destination & File.sqlDataReader("fileName").ToString(), FileMode.CreateNew, FileAccess.Write)
-
-                zipDateiName.Item(0).Extract(stream)
-                stream.Flush()
-                stream.Close()
-                zipDateiName.Dispose()
+                ' As for type 2, an existing target makes the whole row fail and be reported. The
+                ' downloaded zip is closed and deleted all the same, so it can't stop a later
+                ' download.
                 Try
-                    IO.File.Delete(zipfilename)
-                Catch ex As Exception
+                    stream = New FileStream(Destination & File.sqlDataReader("fileName").ToString(), FileMode.CreateNew, FileAccess.Write)
 
+                    zipDateiName.Item(0).Extract(stream)
+                    stream.Flush()
+                    stream.Close()
+                Finally
+                    zipDateiName.Dispose()
+                    Try
+                        IO.File.Delete(zipfilename)
+                    Catch ex As Exception
+
+                    End Try
                 End Try
 
             ElseIf File.sqlDataReader("fileType").ToString() = "5" Then
@@ -1055,13 +1059,16 @@ NextFile:
                 'Decryption
                 Dim cryptClass As New clsCryptography
                 cryptClass.BitLen = 256
-                cryptClass.Decode(EncryptedFilename, Destination & "\" & File.sqlDataReader.Item("fileName").ToString(), Me.GetPassword(), clsCryptography.ALGO.RIJNDAEL, 4096)
-                cryptClass = Nothing
-
+                ' The download is deleted even when decryption fails, so it can't stop a later one.
                 Try
-                    IO.File.Delete(EncryptedFilename)
-                Catch ex As Exception
+                    cryptClass.Decode(EncryptedFilename, Destination & "\" & File.sqlDataReader.Item("fileName").ToString(), Me.GetPassword(), clsCryptography.ALGO.RIJNDAEL, 4096)
+                    cryptClass = Nothing
+                Finally
+                    Try
+                        IO.File.Delete(EncryptedFilename)
+                    Catch ex As Exception
 
+                    End Try
                 End Try
 
 
@@ -1946,12 +1953,22 @@ CommitEdit:
         Try
             If DatabaseEntry.sqlDataReader.Item("fileType").ToString() = "1" Or DatabaseEntry.sqlDataReader.Item("fileType").ToString() = "2" Then
                 'Check Single and Zip Files  - Copy File
-                If File.Exists(BackupFileName) Then
-                    Dim finfo As FileInfo = New IO.FileInfo(BackupFileName)
+                ' A zip copy lies under the name plus .zip, and its one entry keeps the source's
+                ' size and last-write time.
+                Dim zipped As Boolean = DatabaseEntry.sqlDataReader.Item("fileType").ToString() = "2"
+                If File.Exists(BackupFileName & If(zipped, ".zip", "")) Then
                     ' Uses the same size-plus-timestamp hash as at backup time, computed from the
                     ' copy on the medium. A matching copy must therefore keep the source's size
                     ' and last-write time.
-                    Dim filehash As String = BackupHelpClass.getMd5Hash(finfo.Length & finfo.LastWriteTime)
+                    Dim filehash As String
+                    If zipped Then
+                        Using zipDateiName As ZipFile = Zip.ZipFile.Read(BackupFileName & ".zip")
+                            filehash = BackupHelpClass.getMd5Hash(zipDateiName.Item(0).UncompressedSize & zipDateiName.Item(0).ModifiedTime.ToLocalTime())
+                        End Using
+                    Else
+                        Dim finfo As FileInfo = New IO.FileInfo(BackupFileName)
+                        filehash = BackupHelpClass.getMd5Hash(finfo.Length & finfo.LastWriteTime)
+                    End If
                     If DatabaseEntry.sqlDataReader.Item("fileHash").ToString = filehash Then
                         'Hashbestätigung gefunden
                         Exit Sub

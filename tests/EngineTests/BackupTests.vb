@@ -45,6 +45,15 @@ Public Class BackupTests
         Dim target As String = NewFolder()
         Assert.Equal(BackupSystem.ResultClass.Status.stopped, Restore(engine, Latest(engine), "\R\", target)._status)
         AssertSourceTree(target)
+        Assert.Empty(Check(engine))
+
+        ' A file that already stands in the target is kept and listed.
+        File.WriteAllText(Path.Combine(target, "a.txt"), "neu")
+        Dim result As New BackupSystem.ResultClass
+        engine.DatabaseSystem.StartRestore(Latest(engine), "\R\a.txt", target, result)
+        OnDialog(Sub(dialog) dialog.Close())
+        Assert.Equal(BackupSystem.ResultClass.Status.stopped, WaitFor(result)._status)
+        Assert.Equal("neu", File.ReadAllText(Path.Combine(target, "a.txt")))
     End Sub
 
     <Fact>

@@ -91,6 +91,15 @@ Public Class FtpTests
         Assert.True(File.Exists(_server.OnServer(engine, "1", stored)))
         Assert.True(File.Exists(Path.Combine(_server.Root, engine.DatabaseConfiguration.ftpFolder, "catalogue.db")))
         Assert.Equal("0", engine.DatabaseConfiguration.FreeSpace)
+        If encrypt = "1" Then
+            ' A restore with the wrong password fails and leaves nothing that stops the next one.
+            engine.DatabaseSystem.SetPassword("Falsch")
+            Dim wrong As New BackupSystem.ResultClass
+            engine.DatabaseSystem.StartRestore("1", "\R\", NewFolder(), wrong)
+            OnDialog(Sub(dialog) dialog.Close())
+            WaitFor(wrong)
+            engine.DatabaseSystem.SetPassword("Geheim")
+        End If
         Dim target As String = NewFolder()
         Assert.Equal(BackupSystem.ResultClass.Status.stopped, Restore(engine, "1", "\R\", target)._status)
         AssertSourceTree(target)

@@ -103,10 +103,13 @@ Public Class BackupEngine
 
         sqlConnection = Me.GetDatabaseConnection
         sqlConnection.Open()
-        sqlCommand = New SQLiteCommand(cmdText, sqlConnection)
-        Dim i As Integer = sqlCommand.ExecuteNonQuery()
-        sqlConnection.Close()
-        Return i
+        Try
+            sqlCommand = New SQLiteCommand(cmdText, sqlConnection)
+            Dim i As Integer = sqlCommand.ExecuteNonQuery()
+            Return i
+        Finally
+            sqlConnection.Close()
+        End Try
 
     End Function
 
@@ -118,10 +121,13 @@ Public Class BackupEngine
         Dim sqlCommand As SQLiteCommand
         sqlConnection = Me.GetDatabaseConnection
         sqlConnection.Open()
-        sqlCommand = New SQLiteCommand(cmdText, sqlConnection)
-        Dim results As Object = sqlCommand.ExecuteScalar
-        sqlConnection.Close()
-        Return results
+        Try
+            sqlCommand = New SQLiteCommand(cmdText, sqlConnection)
+            Dim results As Object = sqlCommand.ExecuteScalar
+            Return results
+        Finally
+            sqlConnection.Close()
+        End Try
     End Function
 
     ''' <summary>
@@ -148,6 +154,7 @@ Public Class BackupEngine
             returnObject.sqlDataReader = sqlCommand.ExecuteReader
             Return returnObject
         Catch ex As Exception
+            If sqlConnection IsNot Nothing Then sqlConnection.Close()
             Throw ex
         End Try
 

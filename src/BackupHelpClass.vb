@@ -63,12 +63,12 @@ Public Module BackupHelpClass
         Dim byteHash As String = ""
 
         'read file 
-        Dim fs As New System.IO.FileStream(sFile, _
+        Using fs As New System.IO.FileStream(sFile, _
           IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite, 8192)
-        ' The stream allows other readers and writers, so files that are open elsewhere can still
-        ' be hashed.
-        md5Obj.ComputeHash(fs)
-        fs.Close()
+            ' The stream allows other readers and writers, so files that are open elsewhere can
+            ' still be hashed.
+            md5Obj.ComputeHash(fs)
+        End Using
         bytesToHash = md5Obj.Hash
 
      
@@ -110,9 +110,8 @@ Public Module BackupHelpClass
                     Try
 
                         Dim di As New DirectoryInfo(subdir)
-                        ' Attributes is compared as a whole, so only folders whose attributes are
-                        ' exactly System or exactly Temporary are skipped.
-                        If di.Attributes <> FileAttributes.System And di.Attributes <> FileAttributes.Temporary Then
+                        ' Folders marked System or Temporary are skipped.
+                        If (di.Attributes And (FileAttributes.System Or FileAttributes.Temporary)) = 0 Then
                             SeekFiles(subdir, FileArray, SubFolders)
                         End If
 

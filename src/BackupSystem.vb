@@ -396,7 +396,7 @@ Public Class BackupSystem
                 If Not zFile.filePath.EndsWith("\") Then zFile.filePath &= "\"
 
                 _cb_result._SourceFile = rFile.fileNamePath
-                _cb_result._BackupFile = Super.DatabaseConfiguration.BackupFolder & "\" & rFile.rootPath & "\" & newVersionDate & Path.Combine(zFile.filePath, zFile.fileName)
+                _cb_result._BackupFile = Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & zFile.fileRoot & Path.Combine(zFile.filePath, zFile.fileName)
 
                 'Check if linked version to insert files
                 If FullBackup Then

@@ -281,7 +281,7 @@ Public Class BackupSystem
             ' Error 1 means the medium was not reachable; the version row inserted above is
             ' undone.
             _cb_result._status = BackupSystem.ResultClass.Status.failed
-            _cb_result._error = 1
+            _cb_result._error = BackupErrorTable.ERR_Device_not_writable
             'RolledBack Version
             dbtrans.Rollback()
             dbconn.Close()
@@ -466,7 +466,7 @@ NextFile:
                 dbconn.Close()
 
                 _cb_result._status = BackupSystem.ResultClass.Status.failed
-                _cb_result._error = 2
+                _cb_result._error = BackupErrorTable.ERR_Abort
                 _cb_running = False
                 Exit Sub
             End If
@@ -846,7 +846,7 @@ NextFile:
         'Check MediumPath
         If Not CheckMedium(Super.DatabaseConfiguration.BackupFolder) Then
             _rb_result._status = BackupSystem.ResultClass.Status.failed
-            _rb_result._error = 1
+            _rb_result._error = BackupErrorTable.ERR_Device_not_writable
             Exit Sub
         End If
 

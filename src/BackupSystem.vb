@@ -401,14 +401,14 @@ Public Class BackupSystem
                 'Check if linked version to insert files
                 If FullBackup Then
                     'Write file to table
-                    Dim LookupFileDBcommand As SQLiteCommand = New SQLiteCommand("INSERT INTO filetable ( fileName, filePath ) VALUES ( @fileName, @filePath ); SELECT MAX(fileID) FROM filetable", dbconn, dbtrans)
+                    Dim InsertFileDBcommand As SQLiteCommand = New SQLiteCommand("INSERT INTO filetable ( fileName, filePath ) VALUES ( @fileName, @filePath ); SELECT MAX(fileID) FROM filetable", dbconn, dbtrans)
                     ' A full run always adds a fresh filetable row, even when one with the same
                     ' name and path already exists. Every full run therefore starts new fileIDs
                     ' and copies every file.
-                    LookupFileDBcommand.Parameters.AddWithValue("fileName", zFile.fileName).DbType = DbType.String
-                    LookupFileDBcommand.Parameters.AddWithValue("filePath", "\" & zFile.fileRoot & zFile.filePath).DbType = DbType.String
+                    InsertFileDBcommand.Parameters.AddWithValue("fileName", zFile.fileName).DbType = DbType.String
+                    InsertFileDBcommand.Parameters.AddWithValue("filePath", "\" & zFile.fileRoot & zFile.filePath).DbType = DbType.String
                     ' The highest fileID is taken as the id of the row just inserted.
-                    zFile.fileID = LookupFileDBcommand.ExecuteScalar.ToString
+                    zFile.fileID = InsertFileDBcommand.ExecuteScalar.ToString
                 Else
 
                     'fist lookup file
@@ -419,10 +419,10 @@ Public Class BackupSystem
                     zFile.fileID = dbCmdLookupFile.ExecuteScalar
                     If Not IsNumeric(zFile.fileID) Then
                         'Write file to table
-                        Dim LookupFileDBcommand As SQLiteCommand = New SQLiteCommand("INSERT INTO filetable ( fileName, filePath ) VALUES ( @fileName, @filePath ); SELECT MAX(fileID) FROM filetable", dbconn, dbtrans)
-                        LookupFileDBcommand.Parameters.AddWithValue("fileName", zFile.fileName).DbType = DbType.String
-                        LookupFileDBcommand.Parameters.AddWithValue("filePath", "\" & zFile.fileRoot & zFile.filePath).DbType = DbType.String
-                        zFile.fileID = LookupFileDBcommand.ExecuteScalar.ToString
+                        Dim InsertFileDBcommand As SQLiteCommand = New SQLiteCommand("INSERT INTO filetable ( fileName, filePath ) VALUES ( @fileName, @filePath ); SELECT MAX(fileID) FROM filetable", dbconn, dbtrans)
+                        InsertFileDBcommand.Parameters.AddWithValue("fileName", zFile.fileName).DbType = DbType.String
+                        InsertFileDBcommand.Parameters.AddWithValue("filePath", "\" & zFile.fileRoot & zFile.filePath).DbType = DbType.String
+                        zFile.fileID = InsertFileDBcommand.ExecuteScalar.ToString
                     Else
                         'Now lookup filehash
                         dbCmdCheckfilelink.Parameters.Item("fileID").Value = CInt(zFile.fileID)
@@ -481,12 +481,12 @@ NextFile:
             Dim NotCopiedForm As New frmFileNotCopied
             Try
                 'Show Forms
-                For Each myfine As filesnotcopied In _cb_notcopied
+                For Each notCopied As filesnotcopied In _cb_notcopied
                     Dim item As New ListViewItem
-                    item.Text = myfine._fileOrigin.fileNamePath
+                    item.Text = notCopied._fileOrigin.fileNamePath
                     item.Group = NotCopiedForm.lvFiles.Groups("Retry")
-                    item.SubItems.Add(myfine._Exception.Message.ToString())
-                    item.Tag = myfine
+                    item.SubItems.Add(notCopied._Exception.Message.ToString())
+                    item.Tag = notCopied
                     NotCopiedForm.lvFiles.Items.Add(item)
                 Next
                 _cb_notcopied.Clear()
@@ -875,15 +875,15 @@ NextFile:
 
 
         'FilePath should Assigned automatically, if root then to start, else to selection deeper?
-        Dim mfiles As List(Of String) = New List(Of String)
+        Dim destinationRoots As List(Of String) = New List(Of String)
         ' An empty destination restores into the original source roots; otherwise everything goes
         ' below the given folder.
         If dest = "" Then
             For Each root As String In Super.DatabaseConfiguration.SourceFolder.Split("|")
-                mfiles.Add(root)
+                destinationRoots.Add(root)
             Next
         Else
-            mfiles.Add(dest)
+            destinationRoots.Add(dest)
         End If
 
 
@@ -897,14 +897,14 @@ NextFile:
             filedestination = dr.sqlDataReader("filePath").ToString()
 
             'Modify Destination Directory if mFiles.Count > 1 
-            If mfiles.Count > 1 Then
+            If destinationRoots.Count > 1 Then
                 ' With several roots, the root whose getRealDirectoryName appears as a \name\
                 ' segment in the stored path is chosen, and that segment is removed. Stored
                 ' \R\Docs\ with a root X named R gives X\Docs\. When no root matches, the stored
                 ' path is used as it stands.
-                For Each myFi As String In mfiles
-                    If InStr(filedestination, "\" & BackupHelpClass.getRealDirectoryName(myFi) & "\", CompareMethod.Text) Then
-                        filedestination = myFi & "\" & filedestination.Replace("\" & BackupHelpClass.getRealDirectoryName(myFi) & "\", "")
+                For Each root As String In destinationRoots
+                    If InStr(filedestination, "\" & BackupHelpClass.getRealDirectoryName(root) & "\", CompareMethod.Text) Then
+                        filedestination = root & "\" & filedestination.Replace("\" & BackupHelpClass.getRealDirectoryName(root) & "\", "")
                         Exit For
                     End If
                 Next
@@ -914,7 +914,7 @@ NextFile:
                 ' becomes destination\Docs\. For \R\ the rest is empty and the file lands in the
                 ' destination itself.
                 filedestination = Mid(filedestination, InStr(2, filedestination, "\", CompareMethod.Text) + 1)
-                filedestination = mfiles.Item(0) & "\" & filedestination
+                filedestination = destinationRoots.Item(0) & "\" & filedestination
             End If
 
             If Not filedestination.EndsWith("\") Then filedestination &= "\"
@@ -940,12 +940,12 @@ NextFile:
                 NotCopiedForm.cmdRetry.Enabled = False
                 NotCopiedForm.cmdIgnore.Enabled = False
                 NotCopiedForm.cmdOK.Enabled = False
-                For Each myfine As filesnotcopied2 In _rb_notcopied
+                For Each notCopied As filesnotcopied2 In _rb_notcopied
                     Dim item As New ListViewItem
-                    item.Text = myfine._File
+                    item.Text = notCopied._File
                     item.Group = NotCopiedForm.lvFiles.Groups("Ignore")
-                    item.SubItems.Add(myfine._Exception.Message.ToString())
-                    item.Tag = myfine
+                    item.SubItems.Add(notCopied._Exception.Message.ToString())
+                    item.Tag = notCopied
                     NotCopiedForm.lvFiles.Items.Add(item)
                 Next
                 _rb_notcopied.Clear()
@@ -978,18 +978,18 @@ NextFile:
 
             ElseIf File.sqlDataReader("fileType").ToString() = "2" Then
                 'Simply Copy and Extract ZipToDestination
-                Dim zipDateiName As ZipFile = Zip.ZipFile.Read((Super.DatabaseConfiguration.BackupFolder & "\" & File.sqlDataReader("versionDate").ToString() & File.sqlDataReader("filePath").ToString() & File.sqlDataReader("fileName").ToString & ".zip"))
+                Dim backupZip As ZipFile = Zip.ZipFile.Read((Super.DatabaseConfiguration.BackupFolder & "\" & File.sqlDataReader("versionDate").ToString() & File.sqlDataReader("filePath").ToString() & File.sqlDataReader("fileName").ToString & ".zip"))
                 Try
                     ' CreateNew fails when the target already exists. The existing file is then
                     ' kept and the row is reported, as for type 4.
                     Dim stream As New FileStream(Destination & File.sqlDataReader("fileName").ToString(), FileMode.CreateNew, FileAccess.Write)
                     ' Each archive holds the single file added at backup time, so entry 0 is that
                     ' file.
-                    zipDateiName.Item(0).Extract(stream)
+                    backupZip.Item(0).Extract(stream)
                     stream.Flush()
                     stream.Close()
                 Finally
-                    zipDateiName.Dispose()
+                    backupZip.Dispose()
                 End Try
             ElseIf File.sqlDataReader("fileType").ToString() = "3" Then
                 'Moderner FTP Mode - Normale Kopie
@@ -1021,7 +1021,7 @@ NextFile:
                 ftpcli.Download(File.sqlDataReader("fileName").ToString() & ".zip", zipfilename, False)
 
                 'Simply Copy and Extract ZipToDestination
-                Dim zipDateiName As ZipFile = Zip.ZipFile.Read(zipfilename)
+                Dim backupZip As ZipFile = Zip.ZipFile.Read(zipfilename)
                 Dim stream As FileStream
                 ' As for type 2, an existing target makes the whole row fail and be reported. The
                 ' downloaded zip is closed and deleted all the same, so it can't stop a later
@@ -1029,11 +1029,11 @@ NextFile:
                 Try
                     stream = New FileStream(Destination & File.sqlDataReader("fileName").ToString(), FileMode.CreateNew, FileAccess.Write)
 
-                    zipDateiName.Item(0).Extract(stream)
+                    backupZip.Item(0).Extract(stream)
                     stream.Flush()
                     stream.Close()
                 Finally
-                    zipDateiName.Dispose()
+                    backupZip.Dispose()
                     Try
                         IO.File.Delete(zipfilename)
                     Catch ex As Exception
@@ -1334,11 +1334,11 @@ NextFile:
         dbconn.Open()
         Dim dbtrans As SQLiteTransaction = dbconn.BeginTransaction
 
-        Dim dt As SQLiteDataReader
+        Dim dr As SQLiteDataReader
         Try
             ' The join runs through filelink, so a fileversion shared by several versions comes up
             ' once per link.
-            dt = New SQLiteCommand("SELECT * FROM filetable a, fileversiontable b, filelink c, versiontable d WHERE(c.fileversionid = b.fileversionid And a.fileid = b.fileid) and d.versionid = b.filepackage", dbconn, dbtrans).ExecuteReader()
+            dr = New SQLiteCommand("SELECT * FROM filetable a, fileversiontable b, filelink c, versiontable d WHERE(c.fileversionid = b.fileversionid And a.fileid = b.fileid) and d.versionid = b.filepackage", dbconn, dbtrans).ExecuteReader()
         Catch ex As Exception
             GoTo CommitEdit
         End Try
@@ -1346,19 +1346,19 @@ NextFile:
         'Get FileVersionIDList of Package to change
         Dim liste As New List(Of String)
         Dim failed As Boolean = False
-        While dt.Read()
-            Dim Repfile As String = (Super.DatabaseConfiguration.BackupFolder & "\" & dt.Item("versionDate").ToString() & dt.Item("filePath").ToString())
+        While dr.Read()
+            Dim Repfile As String = (Super.DatabaseConfiguration.BackupFolder & "\" & dr.Item("versionDate").ToString() & dr.Item("filePath").ToString())
 
             If Repfile.EndsWith("\") Then
-                Repfile = Repfile + dt.Item("fileName").ToString()
+                Repfile = Repfile + dr.Item("fileName").ToString()
             Else
-                Repfile = Repfile + "\" + dt.Item("fileName").ToString()
+                Repfile = Repfile + "\" + dr.Item("fileName").ToString()
             End If
 
             _eb_result._SourceFile = Repfile
 
-            If Not EditFileFromDevice(Repfile, dt, dbconn, dbtrans) Then failed = True
-            liste.Add(dt.Item("fileversionid").ToString())
+            If Not EditFileFromDevice(Repfile, dr, dbconn, dbtrans) Then failed = True
+            liste.Add(dr.Item("fileversionid").ToString())
         End While
 
 CommitEdit:
@@ -1754,12 +1754,12 @@ CommitEdit:
         _agfl_return = New List(Of FileTableRow)
         Dim dbconn As SQLiteConnection = Super.GetDatabaseConnection()
         dbconn.Open()
-        Dim dbciml As SQLiteCommand = New SQLiteCommand("SELECT filelink.versionID, filetable.fileID, filetable.fileName, filetable.filePath, fileversiontable.fileSize, fileversiontable.fileDateCreated, fileversiontable.fileDateModified, fileversiontable.filePackage, fileversiontable.fileType, fileversiontable.fileStatus, versionDate FROM filetable, fileversiontable, filelink, versiontable WHERE filetable.filePath = @filePath AND filelink.versionID = @versionID AND filelink.fileversionID = fileversiontable.fileversionID AND filetable.fileID = fileversiontable.fileID AND versiontable.versionID = fileversiontable.filePackage ORDER BY fileName", dbconn)
+        Dim dbCmd As SQLiteCommand = New SQLiteCommand("SELECT filelink.versionID, filetable.fileID, filetable.fileName, filetable.filePath, fileversiontable.fileSize, fileversiontable.fileDateCreated, fileversiontable.fileDateModified, fileversiontable.filePackage, fileversiontable.fileType, fileversiontable.fileStatus, versionDate FROM filetable, fileversiontable, filelink, versiontable WHERE filetable.filePath = @filePath AND filelink.versionID = @versionID AND filelink.fileversionID = fileversiontable.fileversionID AND filetable.fileID = fileversiontable.fileID AND versiontable.versionID = fileversiontable.filePackage ORDER BY fileName", dbconn)
         ' filePath is compared with =, so only files directly in the folder are returned, sorted
         ' by name. fileHash and fileRoot stay empty.
-        dbciml.Parameters.AddWithValue("@filePath", _agfl_sPath)
-        dbciml.Parameters.AddWithValue("@versionID", CLng(_agfl_sVersion))
-        Dim dr As SQLiteDataReader = dbciml.ExecuteReader()
+        dbCmd.Parameters.AddWithValue("@filePath", _agfl_sPath)
+        dbCmd.Parameters.AddWithValue("@versionID", CLng(_agfl_sVersion))
+        Dim dr As SQLiteDataReader = dbCmd.ExecuteReader()
         While dr.Read
             With dr
                 Dim newRow As FileTableRow = New FileTableRow(.Item("versionID").ToString, .Item("fileID").ToString, .Item("fileName").ToString, .Item("filePath").ToString, .Item("fileSize").ToString, .Item("fileDateCreated").ToString, .Item("fileDateModified").ToString, "", .Item("filePackage").ToString, .Item("fileType").ToString, .Item("fileStatus").ToString, "", ReformatVersionDate(.Item("versionDate").ToString))
@@ -1801,38 +1801,38 @@ CommitEdit:
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Function getFileNameFromDrive(ByVal sVersion As Integer, ByVal sFileName As String, ByVal sFilePath As String, Optional ByRef isTemp As Boolean = False) As String
-        Dim width As BackupEngine.ExecuteReaderResult = Super.ExecuteReader("SELECT fileversiontable.*, filetable.*, versiontable.versionDate FROM filetable, fileversiontable, versiontable, filelink WHERE filelink.fileversionID = fileversiontable.fileversionID AND filelink.versionID = " & sVersion.ToString() & " AND fileversiontable.filePackage = versiontable.versionID AND filetable.fileName LIKE '" & SqlText(sFileName) & "' AND filetable.filePath LIKE '" & SqlText(sFilePath) & "' AND fileversiontable.fileID = filetable.fileID LIMIT 1")
+        Dim sdr As BackupEngine.ExecuteReaderResult = Super.ExecuteReader("SELECT fileversiontable.*, filetable.*, versiontable.versionDate FROM filetable, fileversiontable, versiontable, filelink WHERE filelink.fileversionID = fileversiontable.fileversionID AND filelink.versionID = " & sVersion.ToString() & " AND fileversiontable.filePackage = versiontable.versionID AND filetable.fileName LIKE '" & SqlText(sFileName) & "' AND filetable.filePath LIKE '" & SqlText(sFilePath) & "' AND fileversiontable.fileID = filetable.fileID LIMIT 1")
         Dim returning As String
         ' A type 1 copy is read where it lies. Every other type is first restored into the temp
         ' folder and isTemp is set, so the caller gets a temp path.
-        If width.sqlDataReader.Read() Then
+        If sdr.sqlDataReader.Read() Then
 
             'fileType
-            If width.sqlDataReader.Item("fileType") = "1" Then
+            If sdr.sqlDataReader.Item("fileType") = "1" Then
                 'If normal - fetch File in Backup
                 returning = Super.DatabaseConfiguration.BackupFolder
 
                 If sFilePath.StartsWith("\") Then sFilePath = Mid(sFilePath, 2)
 
-                returning = Path.Combine(returning, width.sqlDataReader.Item("versionDate").ToString())
+                returning = Path.Combine(returning, sdr.sqlDataReader.Item("versionDate").ToString())
                 returning = Path.Combine(returning, sFilePath)
                 returning = Path.Combine(returning, sFileName)
-                width.sqlDataReader.Close()
-                width.sqlConnection.Close()
+                sdr.sqlDataReader.Close()
+                sdr.sqlConnection.Close()
                 Return returning
 
-            ElseIf (width.sqlDataReader.Item("fileType") = "2" Or width.sqlDataReader.Item("fileType") = "3" Or width.sqlDataReader.Item("fileType") = "4" Or width.sqlDataReader.Item("fileType") = "5" Or width.sqlDataReader.Item("fileType") = "6") Then
+            ElseIf (sdr.sqlDataReader.Item("fileType") = "2" Or sdr.sqlDataReader.Item("fileType") = "3" Or sdr.sqlDataReader.Item("fileType") = "4" Or sdr.sqlDataReader.Item("fileType") = "5" Or sdr.sqlDataReader.Item("fileType") = "6") Then
                 isTemp = True
                 returning = Path.GetTempPath()
-                CopyFileFromDevice(width, Path.GetTempPath)
+                CopyFileFromDevice(sdr, Path.GetTempPath)
                 returning = Path.Combine(returning, sFileName)
-                width.sqlDataReader.Close()
-                width.sqlConnection.Close()
+                sdr.sqlDataReader.Close()
+                sdr.sqlConnection.Close()
                 Return returning
             End If
 
         Else
-            width.sqlConnection.Close()
+            sdr.sqlConnection.Close()
             Return ""
         End If
         Return ""
@@ -1852,15 +1852,15 @@ CommitEdit:
             tmp = Path.GetTempPath
             ' Restores the first matching row into the temp folder and returns its path there, or
             ' "" when nothing matches or an error occurs.
-            Dim width As BackupEngine.ExecuteReaderResult = Super.ExecuteReader("SELECT filetable.*, versiontable.versionDate, fileversiontable.* FROM filetable, versiontable, fileversiontable, filelink WHERE filelink.fileversionID = fileversiontable.fileversionID AND fileversiontable.fileID = filetable.fileID AND filePackage = versiontable.versionID AND filelink.versionID = " & SqlNumber(sVersion) & " AND fileName LIKE '" & SqlText(sFileName) & "' AND filePath LIKE '" & SqlText(sFilePath) & "'")
-            If width.sqlDataReader.Read() Then
-                CopyFileFromDevice(width, tmp)
-                tmp = Path.Combine(tmp, width.sqlDataReader.Item("fileName").ToString())
-                width.sqlDataReader.Close()
-                width.sqlConnection.Close()
+            Dim sdr As BackupEngine.ExecuteReaderResult = Super.ExecuteReader("SELECT filetable.*, versiontable.versionDate, fileversiontable.* FROM filetable, versiontable, fileversiontable, filelink WHERE filelink.fileversionID = fileversiontable.fileversionID AND fileversiontable.fileID = filetable.fileID AND filePackage = versiontable.versionID AND filelink.versionID = " & SqlNumber(sVersion) & " AND fileName LIKE '" & SqlText(sFileName) & "' AND filePath LIKE '" & SqlText(sFilePath) & "'")
+            If sdr.sqlDataReader.Read() Then
+                CopyFileFromDevice(sdr, tmp)
+                tmp = Path.Combine(tmp, sdr.sqlDataReader.Item("fileName").ToString())
+                sdr.sqlDataReader.Close()
+                sdr.sqlConnection.Close()
                 Return tmp
             Else
-                width.sqlConnection.Close()
+                sdr.sqlConnection.Close()
                 Return ""
             End If
         Catch ex As Exception
@@ -1962,8 +1962,8 @@ CommitEdit:
                     ' and last-write time.
                     Dim filehash As String
                     If zipped Then
-                        Using zipDateiName As ZipFile = Zip.ZipFile.Read(BackupFileName & ".zip")
-                            filehash = BackupHelpClass.getMd5Hash(zipDateiName.Item(0).UncompressedSize & zipDateiName.Item(0).ModifiedTime.ToLocalTime())
+                        Using backupZip As ZipFile = Zip.ZipFile.Read(BackupFileName & ".zip")
+                            filehash = BackupHelpClass.getMd5Hash(backupZip.Item(0).UncompressedSize & backupZip.Item(0).ModifiedTime.ToLocalTime())
                         End Using
                     Else
                         Dim finfo As FileInfo = New IO.FileInfo(BackupFileName)

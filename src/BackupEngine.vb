@@ -41,9 +41,7 @@ Public Class BackupEngine
     ''' </summary>
     Public Sub New(ByVal DatabaseFile As String, Optional ByVal CreateNew As Boolean = False)
 
-        Dim FileExists As Boolean = File.Exists(DatabaseFile)
-
-        If FileExists Then
+        If File.Exists(DatabaseFile) Then
             _DatabaseFile = DatabaseFile
             _DatabaseConfiguration = New BackupConfiguration(Me)
             _DatabaseSystem = New BackupSystem(Me)
@@ -86,8 +84,7 @@ Public Class BackupEngine
     ''' </summary>
     Public Function GetDatabaseConnection() As SQLiteConnection
         Try
-            Dim conn As New SQLiteConnection("Data Source=" & _DatabaseFile & ";DateTimeFormat=CurrentCulture")
-            Return conn
+            Return New SQLiteConnection("Data Source=" & _DatabaseFile & ";DateTimeFormat=CurrentCulture")
         Catch ex As Exception
             Throw ex
         End Try
@@ -105,8 +102,7 @@ Public Class BackupEngine
         sqlConnection.Open()
         Try
             sqlCommand = New SQLiteCommand(cmdText, sqlConnection)
-            Dim i As Integer = sqlCommand.ExecuteNonQuery()
-            Return i
+            Return sqlCommand.ExecuteNonQuery()
         Finally
             sqlConnection.Close()
         End Try
@@ -123,8 +119,7 @@ Public Class BackupEngine
         sqlConnection.Open()
         Try
             sqlCommand = New SQLiteCommand(cmdText, sqlConnection)
-            Dim results As Object = sqlCommand.ExecuteScalar
-            Return results
+            Return sqlCommand.ExecuteScalar
         Finally
             sqlConnection.Close()
         End Try

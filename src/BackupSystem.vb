@@ -255,7 +255,7 @@ Public Class BackupSystem
         Dim newVersionDate As String = Now.ToString("dd-MM-yyyy HH-mm-ss")
         ' versionType is 2 for a full run and 1 for an incremental run. versionStatus 0 makes the
         ' version listable; AsyncDeleteBackup later sets it to 1.
-        dbCmd = New SQLiteCommand("INSERT INTO versiontable (versionDate, versionTitle, versionDescription, versionType, versionStatus, versionStable) VALUES ('" & newVersionDate & "', @versionTitle, @versionDescription, '" & Microsoft.VisualBasic.IIf(FullBackup = True, "2", "1").ToString() & "', '0', '0')", dbconn, dbtrans)
+        dbCmd = New SQLiteCommand("INSERT INTO versiontable (versionDate, versionTitle, versionDescription, versionType, versionStatus, versionStable) VALUES ('" & newVersionDate & "', @versionTitle, @versionDescription, '" & If(FullBackup, "2", "1") & "', '0', '0')", dbconn, dbtrans)
         dbCmd.Parameters.AddWithValue("@versionTitle", If(_cb_title, ""))
         dbCmd.Parameters.AddWithValue("@versionDescription", If(_cb_description, ""))
         dbCmd.ExecuteNonQuery()
@@ -485,7 +485,7 @@ NextFile:
                     Dim item As New ListViewItem
                     item.Text = notCopied._fileOrigin.fileNamePath
                     item.Group = NotCopiedForm.lvFiles.Groups("Retry")
-                    item.SubItems.Add(notCopied._Exception.Message.ToString())
+                    item.SubItems.Add(notCopied._Exception.Message)
                     item.Tag = notCopied
                     NotCopiedForm.lvFiles.Items.Add(item)
                 Next
@@ -505,7 +505,7 @@ NextFile:
                 End If
 
             Finally
-                If NotCopiedForm IsNot Nothing Then DirectCast(NotCopiedForm, IDisposable).Dispose()
+                If NotCopiedForm IsNot Nothing Then NotCopiedForm.Dispose()
             End Try
         End While
 
@@ -577,7 +577,7 @@ NextFile:
             ' DeleteFileFromDevice, CheckFileFromDevice and EditFileFromDevice.
             If Super.DatabaseConfiguration.MediumType = "3" Then
                 'FTP Mode
-                If Super.DatabaseConfiguration.Compression = "1" And If(NormalCopy = True, False, True) Then
+                If Super.DatabaseConfiguration.Compression = "1" And Not NormalCopy Then
                     'Compression Mode - Zip First
                     Dim ftpcli As Utilities.FTP.FTPclient = New Utilities.FTP.FTPclient(Super.DatabaseConfiguration.ftpHost & ":" & Super.DatabaseConfiguration.ftpPort, Super.DatabaseConfiguration.ftpUser, Super.DatabaseConfiguration.ftpPass, False)
                     ftpcli.CurrentDirectory = Super.DatabaseConfiguration.ftpFolder
@@ -619,7 +619,7 @@ NextFile:
                     dbCmdInsertLink.Parameters.AddWithValue("versionID", newVersionID).DbType = DbType.Int32
                     dbCmdInsertLink.ExecuteNonQuery()
 
-                ElseIf Super.DatabaseConfiguration.Encrypt = "1" And If(NormalCopy = True, False, True) Then
+                ElseIf Super.DatabaseConfiguration.Encrypt = "1" And Not NormalCopy Then
                     'FTP Mode
                     'Encrypted Copy....
                     Dim ftpcli As Utilities.FTP.FTPclient = New Utilities.FTP.FTPclient(Super.DatabaseConfiguration.ftpHost & ":" & Super.DatabaseConfiguration.ftpPort, Super.DatabaseConfiguration.ftpUser, Super.DatabaseConfiguration.ftpPass, False)
@@ -694,7 +694,7 @@ NextFile:
                 ' Compression is tested before encryption here and in the FTP branch above. With
                 ' both options set, the file is only zipped and never encrypted. NormalCopy True
                 ' skips both and falls through to the plain copy.
-                If Super.DatabaseConfiguration.Compression = "1" And If(NormalCopy = True, False, True) Then
+                If Super.DatabaseConfiguration.Compression = "1" And Not NormalCopy Then
                     'Zip Files Mode
                     Dim backupZip As Ionic.Utils.Zip.ZipFile = New Ionic.Utils.Zip.ZipFile(Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & File.fileRoot & Path.Combine(File.filePath, File.fileName) & ".zip")
 
@@ -720,7 +720,7 @@ NextFile:
                     dbCmdInsertLink.Parameters.AddWithValue("versionID", newVersionID).DbType = DbType.Int32
                     dbCmdInsertLink.ExecuteNonQuery()
 
-                ElseIf Super.DatabaseConfiguration.Encrypt = "1" And If(NormalCopy = True, False, True) Then
+                ElseIf Super.DatabaseConfiguration.Encrypt = "1" And Not NormalCopy Then
                     'Encrypted Copy....
                     Dim cryptClass As New clsCryptography
                     cryptClass.BitLen = 256
@@ -944,14 +944,14 @@ NextFile:
                     Dim item As New ListViewItem
                     item.Text = notCopied._File
                     item.Group = NotCopiedForm.lvFiles.Groups("Ignore")
-                    item.SubItems.Add(notCopied._Exception.Message.ToString())
+                    item.SubItems.Add(notCopied._Exception.Message)
                     item.Tag = notCopied
                     NotCopiedForm.lvFiles.Items.Add(item)
                 Next
                 _rb_notcopied.Clear()
                 NotCopiedForm.ShowDialog()
             Finally
-                If Not NotCopiedForm Is Nothing Then DirectCast(NotCopiedForm, IDisposable).Dispose()
+                If Not NotCopiedForm Is Nothing Then NotCopiedForm.Dispose()
             End Try
 
         End If
@@ -1501,8 +1501,7 @@ CommitEdit:
         sdr = Super.ExecuteReader("SELECT * FROM versiontable ORDER BY versionID DESC LIMIT 1")
         If sdr.sqlDataReader.Read() Then
             vd.vId = sdr.sqlDataReader.Item("versionID")
-            Dim sTime As String = sdr.sqlDataReader.Item("versionDate").ToString
-            vd.vDate = ReformatVersionDate(sTime)
+            vd.vDate = ReformatVersionDate(sdr.sqlDataReader.Item("versionDate").ToString)
             vd.vTitle = sdr.sqlDataReader.Item("versionTitle")
             vd.vDescription = sdr.sqlDataReader.Item("versionDescription")
             vd.vStable = sdr.sqlDataReader.Item("versionStable")
@@ -1536,8 +1535,7 @@ CommitEdit:
         sdr = Super.ExecuteReader("SELECT * FROM versiontable ORDER BY versionID ASC LIMIT 1")
         If sdr.sqlDataReader.Read() Then
             vd.vId = sdr.sqlDataReader.Item("versionID")
-            Dim sTime As String = sdr.sqlDataReader.Item("versionDate").ToString
-            vd.vDate = ReformatVersionDate(sTime)
+            vd.vDate = ReformatVersionDate(sdr.sqlDataReader.Item("versionDate").ToString)
             vd.vTitle = sdr.sqlDataReader.Item("versionTitle")
             vd.vDescription = sdr.sqlDataReader.Item("versionDescription")
             vd.vStable = sdr.sqlDataReader.Item("versionStable")
@@ -1561,12 +1559,11 @@ CommitEdit:
 
         Dim sdr As BackupEngine.ExecuteReaderResult
         ' Only versions with status 0 are listed; deleted ones keep their row with status 1.
-        sdr = Super.ExecuteReader("SELECT * FROM versiontable WHERE versionStatus = 0 ORDER BY versionID " & Microsoft.VisualBasic.IIf(desc = True, "DESC", "ASC").ToString)
+        sdr = Super.ExecuteReader("SELECT * FROM versiontable WHERE versionStatus = 0 ORDER BY versionID " & If(desc, "DESC", "ASC"))
         While sdr.sqlDataReader.Read()
             Dim row As BackupSystem.VersionDetails = New BackupSystem.VersionDetails()
             row.vId = sdr.sqlDataReader.Item("versionID")
-            Dim sTime As String = sdr.sqlDataReader.Item("versionDate").ToString
-            row.vDate = ReformatVersionDate(sTime)
+            row.vDate = ReformatVersionDate(sdr.sqlDataReader.Item("versionDate").ToString)
             row.vTitle = sdr.sqlDataReader.Item("versionTitle")
             row.vDescription = sdr.sqlDataReader.Item("versionDescription")
             row.vStable = sdr.sqlDataReader.Item("versionStable")
@@ -1622,8 +1619,7 @@ CommitEdit:
             ' Finds the nearest earlier listed version with a file whose path or name contains the
             ' search text. % and _ in the text act as wildcards, and ASCII letters compare without
             ' case. Any error gives -1.
-            Dim tmp As String = Super.ExecuteScalar("SELECT a.versionID FROM versiontable a WHERE a.versionID < " & SqlNumber(sStartVersion) & " AND a.versionStatus = 0 AND EXISTS (SELECT 1 FROM fileversiontable, filelink, filetable WHERE fileversiontable.fileversionid = filelink.fileversionid AND filelink.versionID = a.versionID AND filetable.fileID = fileversiontable.fileID AND (filetable.filePath LIKE '%" & SqlText(sSearchString) & "%' OR filetable.fileName LIKE '%" & SqlText(sSearchString) & "%')) ORDER BY versionID DESC LIMIT 1").ToString()
-            Return tmp
+            Return Super.ExecuteScalar("SELECT a.versionID FROM versiontable a WHERE a.versionID < " & SqlNumber(sStartVersion) & " AND a.versionStatus = 0 AND EXISTS (SELECT 1 FROM fileversiontable, filelink, filetable WHERE fileversiontable.fileversionid = filelink.fileversionid AND filelink.versionID = a.versionID AND filetable.fileID = fileversiontable.fileID AND (filetable.filePath LIKE '%" & SqlText(sSearchString) & "%' OR filetable.fileName LIKE '%" & SqlText(sSearchString) & "%')) ORDER BY versionID DESC LIMIT 1").ToString()
         Catch ex As Exception
             Return "-1"
         End Try
@@ -1632,8 +1628,7 @@ CommitEdit:
     Public Function getNextVersionWhereFile(ByVal sStartVersion As String, ByVal sSearchString As String) As String
         Try
             ' The same search, towards later versions.
-            Dim tmp As String = Super.ExecuteScalar("SELECT a.versionID FROM versiontable a WHERE a.versionID > " & SqlNumber(sStartVersion) & " AND a.versionStatus = 0 AND EXISTS (SELECT 1 FROM fileversiontable, filelink, filetable WHERE fileversiontable.fileversionid = filelink.fileversionid AND filelink.versionID = a.versionID AND filetable.fileID = fileversiontable.fileID AND (filetable.filePath LIKE '%" & SqlText(sSearchString) & "%' OR filetable.fileName LIKE '%" & SqlText(sSearchString) & "%')) ORDER BY versionID ASC LIMIT 1").ToString()
-            Return tmp
+            Return Super.ExecuteScalar("SELECT a.versionID FROM versiontable a WHERE a.versionID > " & SqlNumber(sStartVersion) & " AND a.versionStatus = 0 AND EXISTS (SELECT 1 FROM fileversiontable, filelink, filetable WHERE fileversiontable.fileversionid = filelink.fileversionid AND filelink.versionID = a.versionID AND filetable.fileID = fileversiontable.fileID AND (filetable.filePath LIKE '%" & SqlText(sSearchString) & "%' OR filetable.fileName LIKE '%" & SqlText(sSearchString) & "%')) ORDER BY versionID ASC LIMIT 1").ToString()
         Catch ex As Exception
             Return "-1"
         End Try
@@ -1645,8 +1640,7 @@ CommitEdit:
             ' exactly; only files directly in it count.
             If Not sPath.StartsWith("\") Then sPath = "\" & sPath
             If Not sPath.EndsWith("\") Then sPath = sPath & "\"
-            Dim tmp As String = Super.ExecuteScalar("SELECT a.versionID FROM versiontable a WHERE a.versionID < " & SqlNumber(sStartVersion) & " AND a.versionStatus = 0 AND EXISTS (SELECT 1 FROM fileversiontable, filelink, filetable WHERE fileversiontable.fileversionid = filelink.fileversionid AND filelink.versionID = a.versionID AND filetable.fileID = fileversiontable.fileID AND filetable.filePath = '" & SqlText(sPath) & "') ORDER BY versionID DESC LIMIT 1").ToString()
-            Return tmp
+            Return Super.ExecuteScalar("SELECT a.versionID FROM versiontable a WHERE a.versionID < " & SqlNumber(sStartVersion) & " AND a.versionStatus = 0 AND EXISTS (SELECT 1 FROM fileversiontable, filelink, filetable WHERE fileversiontable.fileversionid = filelink.fileversionid AND filelink.versionID = a.versionID AND filetable.fileID = fileversiontable.fileID AND filetable.filePath = '" & SqlText(sPath) & "') ORDER BY versionID DESC LIMIT 1").ToString()
         Catch ex As Exception
             Return "-1"
         End Try
@@ -1657,8 +1651,7 @@ CommitEdit:
         Try
             If Not sPath.StartsWith("\") Then sPath = "\" & sPath
             If Not sPath.EndsWith("\") Then sPath = sPath & "\"
-            Dim tmp As String = Super.ExecuteScalar("SELECT a.versionID FROM versiontable a WHERE a.versionID > " & SqlNumber(sStartVersion) & " AND a.versionStatus = 0 AND EXISTS (SELECT 1 FROM fileversiontable, filelink, filetable WHERE fileversiontable.fileversionid = filelink.fileversionid AND filelink.versionID = a.versionID AND filetable.fileID = fileversiontable.fileID AND filetable.filePath = '" & SqlText(sPath) & "') ORDER BY versionID ASC LIMIT 1").ToString()
-            Return tmp
+            Return Super.ExecuteScalar("SELECT a.versionID FROM versiontable a WHERE a.versionID > " & SqlNumber(sStartVersion) & " AND a.versionStatus = 0 AND EXISTS (SELECT 1 FROM fileversiontable, filelink, filetable WHERE fileversiontable.fileversionid = filelink.fileversionid AND filelink.versionID = a.versionID AND filetable.fileID = fileversiontable.fileID AND filetable.filePath = '" & SqlText(sPath) & "') ORDER BY versionID ASC LIMIT 1").ToString()
         Catch ex As Exception
             Return "-1"
         End Try
@@ -2001,7 +1994,7 @@ CommitEdit:
                     Exit Sub
                 Else
                     'False Filesize
-                    _chb_faultlist.Add(BackupFileName.Replace(Super.DatabaseConfiguration.BackupFolder.ToString, "") & "|2")
+                    _chb_faultlist.Add(BackupFileName.Replace(Super.DatabaseConfiguration.BackupFolder, "") & "|2")
                     Exit Sub
                 End If
 
@@ -2012,7 +2005,7 @@ CommitEdit:
 
             Else
                 'False Filetype
-                _chb_faultlist.Add(BackupFileName.Replace(Super.DatabaseConfiguration.BackupFolder.ToString, "") & "|3")
+                _chb_faultlist.Add(BackupFileName.Replace(Super.DatabaseConfiguration.BackupFolder, "") & "|3")
                 Exit Sub
 
             End If

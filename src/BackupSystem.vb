@@ -688,7 +688,7 @@ NextFile:
 
                 End If
             Else
-                'Local DsocuMode
+                'Local Mode
                 'Create Folders
                 Directory.CreateDirectory(Super.DatabaseConfiguration.BackupFolder & "\" & newVersionDate & "\" & File.fileRoot & File.filePath)
                 ' Compression is tested before encryption here and in the FTP branch above. With
@@ -972,7 +972,7 @@ NextFile:
         Try
             If File.sqlDataReader("fileType").ToString() = "1" Then
                 '1 is Single Files
-                'Diroect Copy from Backupzip to Destination/filename
+                'Direct Copy from Backupzip to Destination/filename
 
                 IO.File.Copy((Super.DatabaseConfiguration.BackupFolder & "\" & File.sqlDataReader("versionDate").ToString() & File.sqlDataReader("filePath").ToString() & File.sqlDataReader("fileName").ToString), Destination & File.sqlDataReader.Item("fileName").ToString(), True)
 
@@ -1007,7 +1007,7 @@ NextFile:
 
             ElseIf File.sqlDataReader("fileType").ToString() = "4" Then
                 'Nur Compression
-                'MoserneFTPMode
+                'ModerneFTPMode
                 Dim ftpcli As Utilities.FTP.FTPclient = New Utilities.FTP.FTPclient(Super.DatabaseConfiguration.ftpHost & ":" & Super.DatabaseConfiguration.ftpPort, Super.DatabaseConfiguration.ftpUser, Super.DatabaseConfiguration.ftpPass, False)
                 ftpcli.CurrentDirectory = Super.DatabaseConfiguration.ftpFolder
                 Dim newDir As String = Super.DatabaseConfiguration.ftpFolder & "/" & File.sqlDataReader("versionDate").ToString() & "/" & File.sqlDataReader("filePath").ToString()
@@ -1043,7 +1043,7 @@ NextFile:
 
             ElseIf File.sqlDataReader("fileType").ToString() = "5" Then
                 'Nur Encrypt - NurFTP
-                'MoserneFTPMode
+                'ModerneFTPMode
                 Dim ftpcli As Utilities.FTP.FTPclient = New Utilities.FTP.FTPclient(Super.DatabaseConfiguration.ftpHost & ":" & Super.DatabaseConfiguration.ftpPort, Super.DatabaseConfiguration.ftpUser, Super.DatabaseConfiguration.ftpPass, False)
                 ftpcli.CurrentDirectory = Super.DatabaseConfiguration.ftpFolder
                 Dim newDir As String = Super.DatabaseConfiguration.ftpFolder & "/" & File.sqlDataReader("versionDate").ToString() & "/" & File.sqlDataReader("filePath").ToString()
@@ -1242,7 +1242,7 @@ NextFile:
                 End Try
 
             ElseIf DatabaseEntry.Item("fileType").ToString() = "3" Then
-                'MsderneFTP Mode - Normale Kopie
+                'Moderner FTP Mode - Normale Kopie
                 Dim ftpcli As Utilities.FTP.FTPclient = New Utilities.FTP.FTPclient(Super.DatabaseConfiguration.ftpHost & ":" & Super.DatabaseConfiguration.ftpPort, Super.DatabaseConfiguration.ftpUser, Super.DatabaseConfiguration.ftpPass, False)
                 ftpcli.CurrentDirectory = Super.DatabaseConfiguration.ftpFolder
                 Dim newDir As String = Super.DatabaseConfiguration.ftpFolder & "/" & DatabaseEntry.Item("versionDate").ToString() & "/" & DatabaseEntry.Item("filePath").ToString()
@@ -1569,7 +1569,7 @@ CommitEdit:
             row.vStable = sdr.sqlDataReader.Item("versionStable")
             returning.Add(row)
         End While
-        'Return er0gebnis
+        'Return Ergebnis
         sdr.sqlDataReader.Close()
         sdr.sqlConnection.Close()
         Return returning
@@ -1930,7 +1930,7 @@ CommitEdit:
                         CheckFileFromDevice(filedestination, dr)
                     End With
                 End While
-                'Klose dr
+                'Close dr
                 dr.sqlConnection.Close()
             End If
 

@@ -226,7 +226,7 @@ Public Class BackupSystem
         'Check if a full backup is done (new folders)
         'Get Last VersionDate
         Dim lastVersionDate As String = Super.ExecuteScalar("SELECT versionDate FROM versiontable ORDER BY versionID LIMIT 1")
-        'Step Sichern:Open New Version
+        'Open New Version
         'Set FullBackup to True -Check if last backup have same filelist and paths
         Dim FullBackup As Boolean = False
         ' With no earlier version there is nothing to link against, so every file is registered as
@@ -236,7 +236,7 @@ Public Class BackupSystem
         End If
         If _cb_fullbackup Then FullBackup = True
 
-        'Step Files:Add files to list
+        'Add files to list
         Dim dbconn As SQLiteConnection = Super.GetDatabaseConnection()
         dbconn.Open()
         Dim dbtrans As SQLiteTransaction = dbconn.BeginTransaction

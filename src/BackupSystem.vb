@@ -1817,6 +1817,7 @@ CommitEdit:
             ElseIf (sdr.sqlDataReader.Item("fileType") = "2" Or sdr.sqlDataReader.Item("fileType") = "3" Or sdr.sqlDataReader.Item("fileType") = "4" Or sdr.sqlDataReader.Item("fileType") = "5" Or sdr.sqlDataReader.Item("fileType") = "6") Then
                 isTemp = True
                 returning = Path.GetTempPath()
+                File.Delete(Path.Combine(returning, sFileName))
                 CopyFileFromDevice(sdr, Path.GetTempPath)
                 returning = Path.Combine(returning, sFileName)
                 sdr.sqlDataReader.Close()
@@ -1847,6 +1848,7 @@ CommitEdit:
             ' "" when nothing matches or an error occurs.
             Dim sdr As BackupEngine.ExecuteReaderResult = Super.ExecuteReader("SELECT filetable.*, versiontable.versionDate, fileversiontable.* FROM filetable, versiontable, fileversiontable, filelink WHERE filelink.fileversionID = fileversiontable.fileversionID AND fileversiontable.fileID = filetable.fileID AND filePackage = versiontable.versionID AND filelink.versionID = " & SqlNumber(sVersion) & " AND fileName LIKE '" & SqlText(sFileName) & "' AND filePath LIKE '" & SqlText(sFilePath) & "'")
             If sdr.sqlDataReader.Read() Then
+                File.Delete(Path.Combine(tmp, sdr.sqlDataReader.Item("fileName").ToString()))
                 CopyFileFromDevice(sdr, tmp)
                 tmp = Path.Combine(tmp, sdr.sqlDataReader.Item("fileName").ToString())
                 sdr.sqlDataReader.Close()

@@ -84,15 +84,19 @@ Public Class VersionTests
     Public Sub ZippedFileIsGivenOutThroughTheTempFolder()
         Dim engine As BackupEngine = NewEngine()
         engine.DatabaseConfiguration.Compression = "1"
-        ' The copy is unpacked into the temp folder under its own name, so the name is new.
         Dim name As String = Guid.NewGuid().ToString("N") & ".txt"
-        WriteFile(Path.Combine(engine.DatabaseConfiguration.SourceFolder, name), "gepackt")
+        Dim source As String = Path.Combine(engine.DatabaseConfiguration.SourceFolder, name)
+        WriteFile(source, "Fassung 1")
+        Backup(engine)
+        File.WriteAllText(source, "Fassung 2")
         Backup(engine)
         Dim isTemp As Boolean = False
         Dim given As String = engine.DatabaseSystem.getFileNameFromDrive(1, name, "\R\", isTemp)
         Assert.True(isTemp)
         Assert.Equal(Path.Combine(Path.GetTempPath(), name), given)
-        Assert.Equal("gepackt", File.ReadAllText(given))
+        Assert.Equal("Fassung 1", File.ReadAllText(given))
+        Assert.Equal("Fassung 2", File.ReadAllText(engine.DatabaseSystem.getFileNameFromDrive(2, name, "\R\")))
+        Assert.Equal("Fassung 1", File.ReadAllText(engine.DatabaseSystem.GetFileFromDevice("1", name, "\R\")))
     End Sub
 
 End Class
